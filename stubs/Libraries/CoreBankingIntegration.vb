@@ -29,17 +29,7 @@ Namespace CoreBankingIntegrationLib.CoreBankingIntegrationLib
         End Sub
 
         Private Function Run(ByVal sql As String, ByVal names As String(), ByVal values As Object()) As DataTable
-            objCommand.Parameters.Clear()
-            objCommand.CommandType = CommandType.Text
-            objCommand.CommandText = sql
-            For i As Integer = 0 To names.Length - 1
-                objCommand.Parameters.AddWithValue(names(i), values(i))
-            Next
-            Dim dtResult As New DataTable()
-            Using objAdapter As New SqlDataAdapter(objCommand)
-                objAdapter.Fill(dtResult)
-            End Using
-            Return dtResult
+            Return New IXNERIA.Data.Access.DataAccess(objCommand).GetTableBySQLQuery(sql, CommandType.Text, names, values)
         End Function
 
         ''' <summary>Lowers the balance by the amount only where it is enough; False otherwise.</summary>

@@ -30,13 +30,7 @@ Namespace IXNERIA.WealthOrder.Processing
         End Sub
 
         Private Function Scalar(ByVal sql As String, ByVal names As String(), ByVal values As Object()) As Object
-            objCommand.Parameters.Clear()
-            objCommand.CommandType = CommandType.Text
-            objCommand.CommandText = sql
-            For i As Integer = 0 To names.Length - 1
-                objCommand.Parameters.AddWithValue(names(i), values(i))
-            Next
-            Return objCommand.ExecuteScalar()
+            Return New IXNERIA.Data.Access.DataAccess(objCommand).ExecuteScalar(sql, CommandType.Text, names, values)
         End Function
 
         ''' <summary>Answers Success with the order number, or Failure with the order number

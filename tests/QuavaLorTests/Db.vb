@@ -20,25 +20,21 @@ Module Db
     End Sub
 
     Function Exec(ByVal sql As String, ParamArray values As Object()) As Integer
-        Using objConnection As New NpgsqlConnection(PostgreSQL)
-            objConnection.Open()
-            Using objCommand As New NpgsqlCommand(sql, objConnection)
-                For i As Integer = 0 To values.Length - 1
-                    objCommand.Parameters.AddWithValue("p" & i, values(i))
-                Next
-                Return objCommand.ExecuteNonQuery()
-            End Using
-        End Using
+        Return CInt(Run(sql, values, Function(c) c.ExecuteNonQuery()))
     End Function
 
     Function Value(ByVal sql As String, ParamArray values As Object()) As Object
+        Return Run(sql, values, Function(c) c.ExecuteScalar())
+    End Function
+
+    Private Function Run(ByVal sql As String, ByVal values As Object(), ByVal action As Func(Of NpgsqlCommand, Object)) As Object
         Using objConnection As New NpgsqlConnection(PostgreSQL)
             objConnection.Open()
             Using objCommand As New NpgsqlCommand(sql, objConnection)
                 For i As Integer = 0 To values.Length - 1
                     objCommand.Parameters.AddWithValue("p" & i, values(i))
                 Next
-                Return objCommand.ExecuteScalar()
+                Return action(objCommand)
             End Using
         End Using
     End Function
