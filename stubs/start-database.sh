@@ -7,7 +7,7 @@ cd "$(dirname "$0")/.."
 if ! command -v pg_ctlcluster >/dev/null || [ ! -d /usr/lib/postgresql/15/bin ]; then
     apt-get update -q && DEBIAN_FRONTEND=noninteractive apt-get install -y -q postgresql-15
 fi
-pg_ctlcluster 15 main start 2>/dev/null || pg_ctlcluster 15 main status >/dev/null
+pg_ctlcluster 15 main start >/dev/null 2>&1 || pg_ctlcluster 15 main status >/dev/null
 su postgres -c "psql -qc \"alter user postgres password 'postgres'\""
 export PGPASSWORD=postgres
 if [ -z "$(psql -h 127.0.0.1 -U postgres -tAc "select 1 from pg_database where datname = 'quavalor'")" ]; then

@@ -10,8 +10,10 @@ Module Db
         Environment.CurrentDirectory = AppContext.BaseDirectory
     End Sub
 
-    ''' <summary>Empties every table, then sets the integration and hard-warning parameters.</summary>
+    ''' <summary>Empties every table and the day's program log, then sets the integration and
+    ''' hard-warning parameters.</summary>
     Sub Reset(ByVal integration As Integer, Optional ByVal hardWarning As Integer = 0)
+        File.Delete(LogFile())
         Exec("do $$ declare t record; begin for t in select schemaname, tablename from pg_tables where schemaname in ('dbo', 'corebanking') and tablename <> 'tblparameter' " &
              "loop execute format('truncate %I.%I restart identity', t.schemaname, t.tablename); end loop; end $$")
         Exec("update tblparameter set paravalue = @p0 where paracode = 'FAW_IXNERIACoreBankingIntegration_Order_0032'", integration.ToString())
@@ -39,8 +41,12 @@ Module Db
         End Using
     End Function
 
+    Function LogFile() As String
+        Return Path.Combine(AppContext.BaseDirectory, "logs", "MWISIPProcess.Log", DateTime.Now.ToString("yyyy-MM-dd"), "SIRequestGeneration.log")
+    End Function
+
     Function Log() As String
-        Return File.ReadAllText(Path.Combine(AppContext.BaseDirectory, "logs", "MWISIPProcess.Log", DateTime.Now.ToString("yyyy-MM-dd"), "SIRequestGeneration.log"))
+        Return File.ReadAllText(LogFile())
     End Function
 
     ''' <summary>The program's start with one process name; waits for it (and its threads) to end.</summary>

@@ -142,7 +142,7 @@ Public Class JobTests
         Assert.Equal(Of Object)(3L, Value("select count(*) from dtl_mforderSystematic s join hdr_mforder o on o.orderno = s.orderno and o.amount = s.systematiccode * 100 " &
                                "join tblorderupload u on u.reference_no = s.systematiccode::text and u.orderno = o.orderno " &
                                "where s.status = 'E' and s.ordergenerated = 1 and u.status = 1 and o.autogenorder = 1 and o.fk_systematiccode = s.systematiccode and o.regrefid = 'REG' || u.reference_no"))
-        Assert.Contains("ThreadCount 2", Log())
+        Assert.Contains("ThreadCount 2 SIP allocated per thread 2", Log())
     End Sub
 
     <Fact>
