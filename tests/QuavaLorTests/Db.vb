@@ -13,7 +13,7 @@ Module Db
     ''' <summary>Empties every table and the day's program log, then sets the integration and
     ''' hard-warning parameters.</summary>
     Sub Reset(ByVal integration As Integer, Optional ByVal hardWarning As Integer = 0)
-        File.Delete(LogFile())
+        If File.Exists(LogFile()) Then File.Delete(LogFile())
         Exec("do $$ declare t record; begin for t in select schemaname, tablename from pg_tables where schemaname in ('dbo', 'corebanking') and tablename <> 'tblparameter' " &
              "loop execute format('truncate %I.%I restart identity', t.schemaname, t.tablename); end loop; end $$")
         Exec("update tblparameter set paravalue = @p0 where paracode = 'FAW_IXNERIACoreBankingIntegration_Order_0032'", integration.ToString())
