@@ -20,11 +20,11 @@ Namespace CoreBankingIntegrationLib.CoreBankingIntegrationLib
         End Enum
 
         Private Const INSUFFICIENT As String = "Insufficient Avail Bal"
-        Private intIntegrationSetting As Integer
         Private objCommand As SqlCommand
 
+        ''' <summary>The setting decides at the callers whether core banking is asked at all; the
+        ''' stand-in answers the same at every value, so it keeps only the command.</summary>
         Public Sub New(ByVal integrationSetting As Integer, ByVal command As SqlCommand)
-            intIntegrationSetting = integrationSetting
             objCommand = command
         End Sub
 
