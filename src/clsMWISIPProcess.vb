@@ -884,6 +884,7 @@ Public Class clsMWISIPProcess
                                 ' ProcessSIPCalander error. Orders already created for that entry
                                 ' stay in place.
                                 SaveStatus(objSqlCommand, 4, dtResult.Rows(i)("siphdrcalid"), "SIP Process - SIP No - " & dtResult.Rows(i)("siphdrcalid").ToString() & " Failed Due To Error In ProcessSIPCalander, Error: " & sMessage)
+                                objConnection.DisposeCommandObject(objSqlCommand)
                                 WriteLog("SIP Process - ProcessSIPCalander Failed for Calander ID " & dtResult.Rows(i)("siphdrcalid"))
                                 WriteLog("SIP Process - SIP No - " & dtResult.Rows(i)("siphdrcalid").ToString() & " Failed Due To Error In ProcessSIPCalander, Error: " & sMessage)
                             Else

@@ -62,7 +62,11 @@ Public Class JobTests
         AddEntry(1, "C1", "ACC1", 0, 0, "P", "ACC1", 1000) ' client 102, risk profile lapsed yesterday
         AddEntry(2, "C1", "ACC1", 0, 0, "P", "ACC1", 1050) ' client 101, not a multiple of 100
         AddEntry(3, "C1", "ACC1", 0, 0, "P", "ACC1", 300) ' client 102, under the minimum of 500
-        Call New clsMWISIPProcess().Process_SIP()
+        Dim objProcess As New clsMWISIPProcess()
+        objProcess.Process_SIP()
+        ' The last failed entry's command has given its connection back.
+        Dim objCommand As SqlClient.SqlCommand = GetType(clsMWISIPProcess).GetField("objSqlCommand", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(objProcess)
+        Assert.Equal(ConnectionState.Closed, objCommand.Connection.State)
         Assert.Equal(Of Object)(4, Calendar(1, "status"))
         Assert.Contains("Client risk rating is expired", CStr(Calendar(1, "errordescription")))
         Assert.Equal(Of Object)(4, Calendar(2, "status"))
