@@ -243,18 +243,18 @@ Public Class clsMWISIPProcess
         Dim ldtCRRDetails As DataTable
         Dim ldteCRRExpDate, ldteCRRJ1ExpDate, ldteCRRJ2ExpDate, ldteCRRJ3ExpDate As Date
         Dim ldecFundRating As Decimal
-        Dim drJHandParent As DataTable
+        Dim dtJHandParent As DataTable
 
-        drJHandParent = FetchJointHolders(parlngAcountCode)
+        dtJHandParent = FetchJointHolders(parlngAcountCode)
         ' If no client row is found, all four codes stay 0, so the head-client lookup below runs
         ' with code 0 and the joint-holder checks are skipped.
-        If drJHandParent.Rows.Count > 0 Then
+        If dtJHandParent.Rows.Count > 0 Then
             ' Convert.ToString turns DBNull into an empty string and Val turns that into 0, so a
             ' missing joint holder ends up as 0 and is skipped by the "> 0" tests.
-            llngHeadCode = Val(Convert.ToString(drJHandParent.Rows(0).Item("HEAD_CLIENTCODE")))
-            llngJoint1ClientCode = Val(Convert.ToString(drJHandParent.Rows(0).Item("JH1CLIENTCODE")))
-            llngJoint2ClientCode = Val(Convert.ToString(drJHandParent.Rows(0).Item("JH2CLIENTCODE")))
-            llngJoint3ClientCode = Val(Convert.ToString(drJHandParent.Rows(0).Item("JH3CLIENTCODE")))
+            llngHeadCode = Val(Convert.ToString(dtJHandParent.Rows(0).Item("HEAD_CLIENTCODE")))
+            llngJoint1ClientCode = Val(Convert.ToString(dtJHandParent.Rows(0).Item("JH1CLIENTCODE")))
+            llngJoint2ClientCode = Val(Convert.ToString(dtJHandParent.Rows(0).Item("JH2CLIENTCODE")))
+            llngJoint3ClientCode = Val(Convert.ToString(dtJHandParent.Rows(0).Item("JH3CLIENTCODE")))
         End If
         If ShowHardWarning() Then
             ldecProfile = 0
@@ -536,7 +536,7 @@ Public Class clsMWISIPProcess
         Dim lenuOrderStage As clsCoreBankingIntegration.enuOrderStage
         Dim lintIntegrationStatus As Integer = CoreBankingIntegration()
         Dim dtResultSIPCalanderOrderNo As DataTable = Nothing
-        Dim drMementoResultSIPCalanderOrderNo As DataRow = Nothing
+        Dim drResultSIPCalanderOrderNo As DataRow = Nothing
         parobjSqlCommand.CommandType = CommandType.StoredProcedure
 
         dtResultSIPCalanderOrderNo = New DataTable
@@ -713,9 +713,9 @@ Public Class clsMWISIPProcess
                                 WriteLog("SIP Process - Updated Order in SIP")
                                 ' The order number is collected so that Process_SIP can run
                                 ' core-banking integration for each created order.
-                                drMementoResultSIPCalanderOrderNo = dtResultSIPCalanderOrderNo.NewRow()
-                                drMementoResultSIPCalanderOrderNo("OrderNo") = lintOrderNo
-                                dtResultSIPCalanderOrderNo.Rows.Add(drMementoResultSIPCalanderOrderNo)
+                                drResultSIPCalanderOrderNo = dtResultSIPCalanderOrderNo.NewRow()
+                                drResultSIPCalanderOrderNo("OrderNo") = lintOrderNo
+                                dtResultSIPCalanderOrderNo.Rows.Add(drResultSIPCalanderOrderNo)
                                 'Set the flag to success
                                 parintIntegrationStatus = clsCoreBankingIntegration.enuIntegrationStatus.Success
                                 ' Status is set to Success after every successful row, so the
@@ -1035,7 +1035,7 @@ Public Class clsMWISIPProcess
         Else
             strSql = objConnection.GetConnectionString(connectionString_AppConfigKey)
         End If
-        Dim objDa As ixneria.data.access.DataAccess
+        Dim objDa As IXNERIA.Data.Access.DataAccess
         objDa = New DataAccess(objConnection.GetCommandObject(False))
         strMachineName = Convert.ToString(objDa.ExecuteScalar("Select Host_Name()", CommandType.Text, New String() {}, New Object() {}))
     End Sub
@@ -1137,21 +1137,21 @@ Public Class clsMWISIPProcess
                 ' Chunk size is rows divided by threads, rounded to even by the Integer
                 ' conversion. Example: 10 rows and 4 threads gives 2.5, rounded to 2, so 5 chunks
                 ' and 5 threads. 11 rows gives 2.75, rounded to 3, so chunks of 3, 3, 3 and 2.
-                Dim grd1 As Integer = CType(dtSIOrderRequestsTable.Rows.Count / intNoOfThreads, Integer)
+                Dim intRowsPerThread As Integer = CType(dtSIOrderRequestsTable.Rows.Count / intNoOfThreads, Integer)
                 ' If there are fewer rows than threads, the size rounds to 0 and is raised to 1,
                 ' giving one row per thread.
-                If IsNothing(grd1) OrElse grd1 = 0 Then
-                    grd1 = 1
+                If IsNothing(intRowsPerThread) OrElse intRowsPerThread = 0 Then
+                    intRowsPerThread = 1
                 End If
 
-                ' Rows with index 0 to grd1-1 form the first chunk, and so on. The query is lazy,
-                ' so each Count() and the For Each below run it again and build new DataTables.
+                ' Rows with index 0 to intRowsPerThread-1 form the first chunk, and so on. The query is
+                ' lazy, so each Count() and the For Each below run it again and build new DataTables.
                 IEsip = dtSIOrderRequestsTable.AsEnumerable() _
                        .Select(Function(r, i) New With {.Row = r, .Index = i}) _
-                       .GroupBy(Function(x) Math.Floor(x.Index / grd1)) _
+                       .GroupBy(Function(x) Math.Floor(x.Index / intRowsPerThread)) _
                        .Select(Function(g) g.Select(Function(x) x.Row).CopyToDataTable())
 
-                WriteLog("SaveSIPOrder_BulkProcess : ThreadCount " & Convert.ToString(IEsip.Count()) & " SIP allocated per thread " & Convert.ToString(grd1))
+                WriteLog("SaveSIPOrder_BulkProcess : ThreadCount " & Convert.ToString(IEsip.Count()) & " SIP allocated per thread " & Convert.ToString(intRowsPerThread))
 
                 ' Field(Of String) requires Reference_No to be a string column, and it throws an
                 ' InvalidCastException otherwise.
@@ -1221,7 +1221,7 @@ Public Class clsMWISIPProcess
         Dim xmlDoc, xmlreturnDoc As XmlDocument
         Dim blnStatus As Boolean = False
         Dim strExceptionMsg As String = ""
-        Dim lngOrderNo As String = ""
+        Dim strOrderNo As String = ""
         Dim iRetryCnt As Integer = 0
         Dim strCancelReason As String = ""
         WriteLog("Process Standing Instruction Request for Order upload variable")
@@ -1270,7 +1270,7 @@ Public Class clsMWISIPProcess
                             WriteLog("Order Created Successfully for Standing Instruction Request - " & drOrderRequest("Reference_No").ToString())
                             blnStatus = True
                             strExceptionMsg = "SUCCESS"
-                            lngOrderNo = objSIPOrderUploadReturn.OrderNo
+                            strOrderNo = objSIPOrderUploadReturn.OrderNo
                         Else
                             WriteLog("Exception occurs while creation of Standing Instruction Order Generation for Request - " & drOrderRequest("Reference_No").ToString())
                             blnStatus = False
@@ -1283,13 +1283,13 @@ Public Class clsMWISIPProcess
                             ' On success, the systematic row gets status "E", the order number,
                             ' ordergenerated = 1 and the description "SUCCESS". The upload row
                             ' then moves from 3 to 1.
-                            objDataAccess.ExecuteNonQuery("UPDATE DTL_MFORDERSYSTEMATIC SET [Status] = 'E' , [ErrorDescription] = @strExceptionMsg, [OrderNo] = @OrderNo, ordergenerated=1 where SystematicCode = @Request_ID", CommandType.Text, New String() {"@strExceptionMsg", "@Request_ID", "@OrderNo"}, New Object() {strExceptionMsg, drOrderRequest("Reference_No"), lngOrderNo})
-                            objDataAccess.ExecuteNonQuery("UPDATE tblOrderUpload SET [Status] = 1, [OrderNo] = @OrderNo  where Reference_No = @Reference_No AND OrderChannel = @OrderChannel", CommandType.Text, New String() {"@Reference_No", "@OrderNo", "@OrderChannel"}, New Object() {drOrderRequest("Reference_No"), lngOrderNo, drOrderRequest("OrderChannel")})
+                            objDataAccess.ExecuteNonQuery("UPDATE DTL_MFORDERSYSTEMATIC SET [Status] = 'E' , [ErrorDescription] = @strExceptionMsg, [OrderNo] = @OrderNo, ordergenerated=1 where SystematicCode = @Request_ID", CommandType.Text, New String() {"@strExceptionMsg", "@Request_ID", "@OrderNo"}, New Object() {strExceptionMsg, drOrderRequest("Reference_No"), strOrderNo})
+                            objDataAccess.ExecuteNonQuery("UPDATE tblOrderUpload SET [Status] = 1, [OrderNo] = @OrderNo  where Reference_No = @Reference_No AND OrderChannel = @OrderChannel", CommandType.Text, New String() {"@Reference_No", "@OrderNo", "@OrderChannel"}, New Object() {drOrderRequest("Reference_No"), strOrderNo, drOrderRequest("OrderChannel")})
 
                             WriteLog("Updated autogenorder column of hdr_mforder  for Order Generation  - " & drOrderRequest("Reference_No").ToString())
                             ' Flags the created order as generated by the system and links it to
                             ' the systematic code, the platform and the registration reference.
-                            objDataAccess.ExecuteNonQuery("UPDATE hdr_mforder SET autogenorder=1,fk_systematiccode= @Request_ID,GeneratedOn=GETDATE(),GeneratedBy='SYSTEM', Platformid = @platform_id, RegRefId = @RegRefId WHERE OrderNo=@OrderNo", CommandType.Text, New String() {"@Request_ID", "@OrderNo", "@platform_id", "@RegRefId"}, New Object() {drOrderRequest("Reference_No"), lngOrderNo, drOrderRequest("Platform_id"), drOrderRequest("RegRefId")})
+                            objDataAccess.ExecuteNonQuery("UPDATE hdr_mforder SET autogenorder=1,fk_systematiccode= @Request_ID,GeneratedOn=GETDATE(),GeneratedBy='SYSTEM', Platformid = @platform_id, RegRefId = @RegRefId WHERE OrderNo=@OrderNo", CommandType.Text, New String() {"@Request_ID", "@OrderNo", "@platform_id", "@RegRefId"}, New Object() {drOrderRequest("Reference_No"), strOrderNo, drOrderRequest("Platform_id"), drOrderRequest("RegRefId")})
 
                         Else
                             'IXNERIA-1481-Sending Email alert when SIP is failed due to Insufficent balance
