@@ -364,11 +364,11 @@ Public Class clsMWISIPProcess
 
         ' The step check applies to any positive amount, omnibus or not. Example: with a step of
         ' 100, an amount of 1050 leaves 1050 Mod 100 = 50 and fails, while 1100 passes.
-        If Val(lintOMultipleOf) > 0 Then
+        If lintOMultipleOf > 0 Then
             Dim decFilledAmount As Decimal = CType(Val(pardecOrderAmount), Decimal)
             If decFilledAmount > 0 Then
                 ' The modulo is taken in Double after converting the Decimal amount.
-                If CDbl(decFilledAmount) Mod Val(lintOMultipleOf) <> 0 Then
+                If CDbl(decFilledAmount) Mod lintOMultipleOf <> 0 Then
                     parintIntegrationStatus = clsCoreBankingIntegration.enuIntegrationStatus.Failed
                     parstrErrorMessage = "Amount is not in 'multiple of' value defined in master"
                     Return False
